@@ -352,12 +352,3 @@ Partial Class Ribbon1
     Friend WithEvents LicenseButton As Microsoft.Office.Tools.Ribbon.RibbonButton
 End Class
 
-Partial Class ThisRibbonCollection
-
-    <System.Diagnostics.DebuggerNonUserCode()>
-    Friend ReadOnly Property Ribbon1() As Ribbon1
-        Get
-            Return Me.GetRibbon(Of Ribbon1)()
-        End Get
-    End Property
-End Class

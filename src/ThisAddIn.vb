@@ -187,7 +187,7 @@ Partial Public NotInheritable Class ThisAddIn
                     ' Show the dialog and process the selection
                     If .Show = -1 Then ' -1 means the user clicked OK
                         If .SelectedItems.Count > 0 Then
-                            ActiveTarget = CStr(.SelectedItems(0))
+                            ActiveTarget = CStr(.SelectedItems(1))
                             ActiveTarget = ResolveCloudPathToLocal(ActiveTarget)
 
                             ' Validate the selected file
@@ -233,6 +233,34 @@ Partial Public NotInheritable Class ThisAddIn
                 End With
             End If
         End If
+    End Sub
+
+    Public Sub InsertLink(Workbook As Object, ExcelApp As Object)
+        ' The chosen range comes as "Total:Workbook", "Sheet1!Total:Sheet1" or
+        ' "'Sheet1'!Total:Sheet1"; the link's title keeps the bare name. "" means nothing was chosen.
+        Dim NameAndScope As String = Me.GetSelectedNamedRange(Workbook)
+        If NameAndScope = "" Then Exit Sub
+        Dim Parts As String() = Strings.Split(NameAndScope, ":")
+        Me.AddLinkControl(app.Selection.Range, Workbook, Parts(0).Substring(Parts(0).LastIndexOf("!") + 1), Parts(1))
+    End Sub
+
+    ''' <summary>
+    ''' Puts a link to the named range at Target, titled name:scope:relative path. One cell gives a
+    ''' text control with the cell's text, several cells a picture control with a picture of them.
+    ''' </summary>
+    Private Sub AddLinkControl(Target As Word.Range, Workbook As Object, RangeName As String, Scope As String)
+        ' Resolved as GetSourceExcelRange does.
+        Dim SourceRange As Object
+        If Scope = "Workbook" Then
+            SourceRange = Workbook.Names.Item(RangeName).RefersToRange
+        Else
+            SourceRange = Workbook.Worksheets(Scope).Names.Item(RangeName).RefersToRange
+        End If
+
+        Dim LinkType As WdContentControlType = If(Me.IsRangeMultiCell(SourceRange), WdContentControlType.wdContentControlPicture, WdContentControlType.wdContentControlText)
+        Dim cc As Word.ContentControl = app.ActiveDocument.ContentControls.Add(LinkType, Target)
+        cc.Title = RangeName & ":" & Scope & ":" & Me.GetRelativePath(Me.GetActiveDocumentLocalPath(), Me.ResolveCloudPathToLocal(Workbook.FullName))
+        Me.FillContentControl(cc, SourceRange)
     End Sub
 
     Public Function GetSelectedNamedRange(Workbook As Object) As String
@@ -802,6 +830,26 @@ Partial Public NotInheritable Class ThisAddIn
         Return Wb
     End Function
 
+    ''' <summary>
+    ''' Replaces a LINK field by a link content control in its place. An item that is no defined name,
+    ''' such as a cell address, raises an error naming the item and the workbook.
+    ''' </summary>
+    Private Sub ConvertOleLinkField(OleField As Word.Field, ExcelApp As Object, WorkbookCache As Dictionary(Of String, Object))
+        ' The tokens are LINK, the class, the workbook path, the item, then the switches.
+        Dim Tokens As List(Of String) = Me.TokenizeFieldCode(OleField.Code.Text)
+        Dim Workbook As Object = Me.GetOrOpenWorkbookByLocalPath(ExcelApp, WorkbookCache, Me.ResolveCloudPathToLocal(Tokens(2)))
+        Dim Item As String = Tokens(3)
+        Dim NameAndScope As String() = Me.ResolveNamedRangeScope(Workbook, Item.Substring(Item.LastIndexOf("!") + 1), Item)
+        If NameAndScope Is Nothing Then
+            Throw New ArgumentException(Item & " in " & Workbook.Name & " is not a named range, so its link was not converted.")
+        End If
+
+        ' Deleting the field leaves its result range empty, where the field stood.
+        Dim Target As Word.Range = OleField.Result
+        OleField.Delete()
+        Me.AddLinkControl(Target, Workbook, NameAndScope(0), NameAndScope(1))
+    End Sub
+
     Private Function ResolveNamedRangeScope(excelWorkbook As Object, bareCandidate As String, prefixedCandidate As String) As String()
         ' Resolve whether candidate name is defined at workbook scope or on a worksheet.
         ' Return {bareName, scopeTag} where scopeTag is "Workbook" or the worksheet name; Nothing if the name is not found.
@@ -872,6 +920,29 @@ Partial Public NotInheritable Class ThisAddIn
     End Function
 
     ''' <summary>
+    ''' A missing workbook or name raises, and the callers list it as a failure or show the busy
+    ''' message. A link keeps its case, date or colour effect.
+    ''' </summary>
+    Public Function UpdateContentControl(cc As Word.ContentControl) As Boolean
+        Dim SourceRange As Object = Me.GetSourceExcelRange(cc)
+        If SourceRange Is Nothing Then Return False
+        Me.FillContentControl(cc, SourceRange)
+        Return True
+    End Function
+
+    Private Sub FillContentControl(cc As Word.ContentControl, SourceRange As Object)
+        If cc.Type = WdContentControlType.wdContentControlPicture Then
+            ' Excel hands the picture over the clipboard.
+            SourceRange.CopyPicture(XlPictureAppearance.xlScreen, XlCopyPictureFormat.xlPicture)
+            cc.Range.Paste()
+            Me.Recolor(cc)
+        Else
+            cc.Range.Text = Me.GetExcelCellValue(SourceRange)
+            Me.Reformat(cc, SourceRange)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Example: document folder "C:\Docs\Reports" with "..\Data\Book.xlsx" gives
     ''' "C:\Docs\Data\Book.xlsx". GetAbsolutePathName collapses the ".." steps.
     ''' </summary>
@@ -883,7 +954,7 @@ Partial Public NotInheritable Class ThisAddIn
 
         ' If the path is empty, then assume it's relative to the default Word folder
         If ParentPath = "" Then
-            ParentPath = app.Options(Word.WdDefaultFilePath.wdDocumentsPath)
+            ParentPath = app.Options.DefaultFilePath(Word.WdDefaultFilePath.wdDocumentsPath)
         End If
 
         Dim ScriptObj As Object
@@ -904,6 +975,11 @@ Partial Public NotInheritable Class ThisAddIn
         For Each cc In GetAllContentControls()
             Me.ClearContentControl(cc)
         Next
+    End Sub
+
+    Public Sub ClearContentControl(cc As Word.ContentControl)
+        ' The title and tag stay, so Update fills the link again.
+        cc.Range.Text = ""
     End Sub
 
     Sub ChangeWorkbookButtonClick()
@@ -961,7 +1037,7 @@ Partial Public NotInheritable Class ThisAddIn
             .Filters.Add("Excel Files", "*.xlsx; *.xlsm; *.xlsb; *.xls", 1) ' Add support for multiple extensions
 
             If .Show = -1 Then ' -1 indicates the user clicked OK
-                NewTarget = CStr(.SelectedItems(0))
+                NewTarget = CStr(.SelectedItems(1))
                 NewTarget = ResolveCloudPathToLocal(NewTarget)
                 NewRelativeTarget = GetRelativePath(GetActiveDocumentLocalPath(), NewTarget)
             Else
@@ -1010,6 +1086,20 @@ Partial Public NotInheritable Class ThisAddIn
         End If
         MessageBox.Show(ChangeWorkbookMessage, "", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
+    End Sub
+
+    Public Sub HighlightAllButtonClick()
+        Dim cc As Word.ContentControl
+        For Each cc In GetAllContentControls()
+            Me.Highlight(cc)
+        Next
+    End Sub
+
+    Public Sub UnhighlightAllButtonClick()
+        Dim cc As Word.ContentControl
+        For Each cc In GetAllContentControls()
+            Me.Unhighlight(cc)
+        Next
     End Sub
 
     Private Sub Highlight(cc As Word.ContentControl)

@@ -22,7 +22,7 @@ Module Program
         For Each ribbonTab In addIn.Ribbons.SelectMany(Function(r) r.Tabs)
             ribbon.Controls.Add(New Label() With {.Text = ribbonTab.Label, .AutoSize = True, .Font = New Drawing.Font(window.Font, Drawing.FontStyle.Bold)})
             For Each group In ribbonTab.Groups
-                Dim box As New GroupBox() With {.Text = group.Label, .AutoSize = True}
+                Dim box As New GroupBox() With {.Text = group.Label, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
                 Dim buttons As New FlowLayoutPanel() With {.AutoSize = True, .Dock = DockStyle.Fill}
                 For Each button As RibbonButton In group.Items
                     Dim clicked = button

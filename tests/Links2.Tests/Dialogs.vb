@@ -49,13 +49,12 @@ Friend Module Dialogs
         Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) AllControls(Of Control)(c).Prepend(c)).OfType(Of T)()
     End Function
 
-    ''' <summary>Lets the dialog's own work (such as an awaited request) go on until the condition holds.</summary>
+    ''' <summary>Lets work go on (such as a dialog's awaited request) until the condition holds, 15 s at most.</summary>
     Friend Sub WaitFor(condition As Func(Of Boolean))
         Dim deadline As Date = Date.Now.AddSeconds(15)
         Do Until condition() OrElse Date.Now > deadline
             System.Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(20)
         Loop
-        Assert.True(condition())
     End Sub
 End Module

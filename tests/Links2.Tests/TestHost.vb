@@ -52,7 +52,7 @@ Friend Module TestHost
         Server.WaitForExit()
     End Sub
 
-    Friend Function Button(name As String) As RibbonButton
+    Friend Function Ribbon(name As String) As RibbonButton
         Return Loader.Ribbons.SelectMany(Function(r) r.Tabs).SelectMany(Function(t) t.Groups).SelectMany(Function(g) g.Items).OfType(Of RibbonButton)().Single(Function(b) b.Name = name)
     End Function
 
@@ -92,10 +92,14 @@ Friend Module TestHost
         Return file
     End Function
 
+    Friend Function Title(name As String) As String
+        Return name & ":Workbook:..\Data\Book.xlsx"
+    End Function
+
     ''' <summary>Adds a link control around where and titles it, as a saved document would hold it.</summary>
-    Friend Function AddLink(where As Word.Range, title As String, Optional type As WdContentControlType = WdContentControlType.wdContentControlText, Optional text As String = "old") As Word.ContentControl
+    Friend Function AddLink(where As Word.Range, linkTitle As String, Optional type As WdContentControlType = WdContentControlType.wdContentControlText, Optional text As String = "old") As Word.ContentControl
         Dim link As Word.ContentControl = Word.ActiveDocument.ContentControls.Add(type, where)
-        link.Title = title
+        link.Title = linkTitle
         link.Range.Text = text
         Return link
     End Function

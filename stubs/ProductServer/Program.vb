@@ -23,6 +23,7 @@ Module Program
                 body = File.ReadAllText(versionFile)
             End If
             Dim bytes As Byte() = Encoding.UTF8.GetBytes(body)
+            context.Response.KeepAlive = False
             context.Response.OutputStream.Write(bytes, 0, bytes.Length)
             context.Response.Close()
         Loop

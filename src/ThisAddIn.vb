@@ -249,14 +249,7 @@ Partial Public NotInheritable Class ThisAddIn
     ''' text control with the cell's text, several cells a picture control with a picture of them.
     ''' </summary>
     Private Sub AddLinkControl(Target As Word.Range, Workbook As Object, RangeName As String, Scope As String)
-        ' Resolved as GetSourceExcelRange does.
-        Dim SourceRange As Object
-        If Scope = "Workbook" Then
-            SourceRange = Workbook.Names.Item(RangeName).RefersToRange
-        Else
-            SourceRange = Workbook.Worksheets(Scope).Names.Item(RangeName).RefersToRange
-        End If
-
+        Dim SourceRange As Object = Me.GetNamedRange(Workbook, RangeName, Scope)
         Dim LinkType As WdContentControlType = If(Me.IsRangeMultiCell(SourceRange), WdContentControlType.wdContentControlPicture, WdContentControlType.wdContentControlText)
         Dim cc As Word.ContentControl = app.ActiveDocument.ContentControls.Add(LinkType, Target)
         cc.Title = RangeName & ":" & Scope & ":" & Me.GetRelativePath(Me.GetActiveDocumentLocalPath(), Me.ResolveCloudPathToLocal(Workbook.FullName))
@@ -905,6 +898,11 @@ Partial Public NotInheritable Class ThisAddIn
         ' find the relevant cell
         Dim RangeName As String = Me.ExtractRangeName(cc.Title)
         Dim Scope As String = Me.ExtractScope(cc.Title)
+        Return Me.GetNamedRange(ExcelTargetWorkbook, RangeName, Scope)
+
+    End Function
+
+    Private Function GetNamedRange(ExcelTargetWorkbook As Object, RangeName As String, Scope As String) As Object
         Dim RangeObject As Object
 
         ' Workbook-scoped names are read from the workbook's Names, and any other scope is treated
@@ -916,7 +914,6 @@ Partial Public NotInheritable Class ThisAddIn
         End If
 
         Return RangeObject
-
     End Function
 
     ''' <summary>

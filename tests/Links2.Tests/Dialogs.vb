@@ -23,7 +23,14 @@ Friend Module Dialogs
                     If pending.Count > 0 Then pending.Dequeue()(dialog) Else dialog.Close()
                 End Sub
             timer.Start()
-            command()
+            ' As on Word's own thread, what a dialog awaits comes back through this thread's message loop.
+            Dim outer = Threading.SynchronizationContext.Current
+            Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+            Try
+                command()
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(outer)
+            End Try
         End Using
         Assert.Empty(pending)
         Return seen

@@ -27,7 +27,8 @@ Public Class RuleTests
 
     <Fact>
     Public Async Function ActivatingWhileTheServerIsDownStoresNothing() As Task
-        Dim unused = Loader
+        ' Start-up's update check must be done before the server goes down.
+        WaitFor(Function() UpdateChecker.AvailableVersion() IsNot Nothing)
         StopServer()
         Try
             Dim result = Await LicenseManager.ActivateAsync("ABCD-1234-EFGH-5678")

@@ -3,7 +3,8 @@ Imports System.Net.Sockets
 Imports ClosedXML.Excel
 Imports Microsoft.Office.Tools.Ribbon
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+' WinForms under Mono marshals to the thread that first used it, so every test runs on that one thread, as in Word.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True, MaxParallelThreads:=1)>
 
 ''' <summary>
 ''' Loads the add-in once, as the host example does, against the product server stand-in; each test

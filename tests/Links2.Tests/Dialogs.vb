@@ -23,14 +23,7 @@ Friend Module Dialogs
                     If pending.Count > 0 Then pending.Dequeue()(dialog) Else dialog.Close()
                 End Sub
             timer.Start()
-            ' As on Word's own thread, what a dialog awaits comes back through this thread's message loop.
-            Dim outer = Threading.SynchronizationContext.Current
-            Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-            Try
-                command()
-            Finally
-                Threading.SynchronizationContext.SetSynchronizationContext(outer)
-            End Try
+            command()
         End Using
         Assert.Empty(pending)
         Return seen

@@ -18,26 +18,27 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Async Function WithoutAStoredActivationNothingIsLicensed() As Task
+    Public Sub WithoutAStoredActivationNothingIsLicensed()
         Dim unused = Loader
         Assert.False(LicenseManager.IsLicensed())
-        Dim result = Await LicenseManager.DeactivateAsync()
+        Dim result = Task.Run(AddressOf LicenseManager.DeactivateAsync).Result
         Assert.Equal((True, "This computer is not activated."), (result.Success, result.Message))
-    End Function
+    End Sub
 
     <Fact>
-    Public Async Function ActivatingWhileTheServerIsDownStoresNothing() As Task
+    Public Sub ActivatingWhileTheServerIsDownStoresNothing()
+        Dim unused = Loader
         ' Start-up's update check must be done before the server goes down.
         WaitFor(Function() UpdateChecker.AvailableVersion() IsNot Nothing)
         StopServer()
         Try
-            Dim result = Await LicenseManager.ActivateAsync("ABCD-1234-EFGH-5678")
+            Dim result = Task.Run(Function() LicenseManager.ActivateAsync("ABCD-1234-EFGH-5678")).Result
             Assert.Equal((False, "Could not reach the license server. Check your internet connection and try again."), (result.Success, result.Message))
             Assert.Null(Registry.CurrentUser.OpenSubKey("Software\BestLinkManager\License")?.GetValue("LicenseKey"))
         Finally
             StartServer()
         End Try
-    End Function
+    End Sub
 
     <Fact>
     Public Sub RelativeAndAbsolutePathsMeetInTheDocumentFolder()

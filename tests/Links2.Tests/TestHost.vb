@@ -3,8 +3,9 @@ Imports System.Net.Sockets
 Imports ClosedXML.Excel
 Imports Microsoft.Office.Tools.Ribbon
 
-' WinForms under Mono marshals to the thread that first used it, so every test runs on that one thread, as in Word.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True, MaxParallelThreads:=1)>
+' WinForms under Mono marshals to the thread that first used it, so the tests stay synchronous
+' (an async test can hand the rest of the run to another thread), as everything in Word runs on one.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Loads the add-in once, as the host example does, against the product server stand-in; each test

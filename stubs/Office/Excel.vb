@@ -60,12 +60,6 @@ Namespace Microsoft.Office.Interop.Excel
             Me.App = app
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
         Public Function Open(Filename As String) As Workbook
             If Application.EditingCell Then Throw New COMException("Call was rejected by callee.", &H80010001)
             Dim book As New Workbook(App, Filename.Replace("/", "\"), New XLWorkbook(Filename))
@@ -126,10 +120,10 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Items = items.ToList()
         End Sub
 
-        ''' <summary>A sheet by its name or 1-based position.</summary>
+        ''' <summary>A sheet by its name.</summary>
         Default Public ReadOnly Property Item(Index As Object) As Worksheet
             Get
-                Dim found As Worksheet = If(TypeOf Index Is String, Items.FirstOrDefault(Function(s) s.Name = CStr(Index)), Items.ElementAtOrDefault(CInt(Index) - 1))
+                Dim found As Worksheet = Items.FirstOrDefault(Function(s) s.Name = CStr(Index))
                 If found Is Nothing Then Throw New COMException("Subscript out of range", &H8002000B)
                 Return found
             End Get
@@ -171,12 +165,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(items As IEnumerable(Of Name))
             Me.Items = items.ToList()
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
 
         ''' <summary>Takes "Total", "Sheet1!Total" and "'Sheet1'!Total", as Excel does.</summary>
         Public Function Item(Index As Object) As Name
@@ -277,21 +265,13 @@ Namespace Microsoft.Office.Interop.Excel
             {14, "m/d/yyyy"}, {15, "d-mmm-yy"}, {16, "d-mmm"}, {17, "mmm-yy"}, {18, "h:mm AM/PM"},
             {19, "h:mm:ss AM/PM"}, {20, "h:mm"}, {21, "h:mm:ss"}, {22, "m/d/yyyy h:mm"}, {49, "@"}}
 
-        ''' <summary>One cell's value (a Date for a date cell, Nothing when empty), or a 1-based array of them.</summary>
+        ''' <summary>The first cell's value: a Date for a date cell, Nothing when empty.</summary>
         Public ReadOnly Property Value As Object
             Get
-                If Count = 1 Then Return CellValue(Area.FirstCell())
-                Dim values = Array.CreateInstance(GetType(Object), {Area.RowCount(), Area.ColumnCount()}, {1, 1})
-                For Each cell In Area.Cells()
-                    values.SetValue(CellValue(cell), cell.Address.RowNumber - Area.RangeAddress.FirstAddress.RowNumber + 1, cell.Address.ColumnNumber - Area.RangeAddress.FirstAddress.ColumnNumber + 1)
-                Next
-                Return values
+                Dim cell As IXLCell = Area.FirstCell()
+                Return If(cell.IsEmpty(), Nothing, cell.Value)
             End Get
         End Property
-
-        Private Shared Function CellValue(cell As IXLCell) As Object
-            Return If(cell.IsEmpty(), Nothing, cell.Value)
-        End Function
 
         ''' <summary>Selects the cells; as in Excel, only on the active sheet.</summary>
         Public Sub [Select]()

@@ -154,12 +154,6 @@ Namespace Microsoft.Office.Interop.Word
             Selection = New Selection(main, main.Track(0, 0))
         End Sub
 
-        Public ReadOnly Property FullName As String
-            Get
-                Return If(Path = "", Name, Path & "\" & Name)
-            End Get
-        End Property
-
         Friend Function GetStory(type As WdStoryType) As Story
             Dim found As Story = Stories.FirstOrDefault(Function(s) s.Type = type)
             If found Is Nothing Then

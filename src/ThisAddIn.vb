@@ -69,8 +69,15 @@ Partial Public NotInheritable Class ThisAddIn
 
         If Not LicenseManager.IsLicensed Then Exit Sub
 
-        ' Get the source cell in Excel
-        Dim ExcelCell As Object = Me.GetSourceExcelRange(cc)
+        ' Get the source cell in Excel. A moved workbook or a deleted name raises an error, which
+        ' is shown rather than left to escape Word's event.
+        Dim ExcelCell As Object = Nothing
+        Try
+            ExcelCell = Me.GetSourceExcelRange(cc)
+        Catch ex As Exception
+            MessageBox.Show("Could not jump to the linked cell in Excel:" & vbCrLf & ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Exit Sub
+        End Try
 
         If ExcelCell Is Nothing Then
             Exit Sub
@@ -1045,11 +1052,11 @@ Partial Public NotInheritable Class ThisAddIn
         ' relink the controls that point to the selected workbook
         Dim ChangeWorkbook2 As Word.ContentControl
         For Each ChangeWorkbook2 In GetAllContentControls()
-            ' The old path is matched together with its leading colon, since it follows the scope
-            ' in the title. For example, "Total:Workbook:Old.xlsx" becomes
-            ' "Total:Workbook:..\Data\New.xlsx". Replace changes every occurrence in the title.
-            If InStr(ChangeWorkbook2.Title, ":" & NewWorkbookPath) > 0 Then
-                ChangeWorkbook2.Title = Replace(ChangeWorkbook2.Title, ":" & NewWorkbookPath, ":" & NewRelativeTarget)
+            ' The whole stored path must equal the old one, so a link to another workbook whose path
+            ' starts with it is left alone. For example, "Total:Workbook:Old.xlsx" becomes
+            ' "Total:Workbook:..\Data\New.xlsx".
+            If ExtractWorkbookRelativePath(ChangeWorkbook2.Title) = NewWorkbookPath Then
+                ChangeWorkbook2.Title = ExtractRangeName(ChangeWorkbook2.Title) & ":" & ExtractScope(ChangeWorkbook2.Title) & ":" & NewRelativeTarget
             End If
         Next
 
@@ -1060,7 +1067,7 @@ Partial Public NotInheritable Class ThisAddIn
             ' Checks every link that now points at the new path, including links that already
             ' pointed there before. GetSourceExcelRange opens the new workbook if needed. A
             ' missing name raises an error, which is caught and recorded.
-            If InStr(CheckCc.Title, ":" & NewRelativeTarget) > 0 Then
+            If ExtractWorkbookRelativePath(CheckCc.Title) = NewRelativeTarget Then
                 Try
                     If GetSourceExcelRange(CheckCc) Is Nothing Then
                         Missing.Add(ExtractRangeName(CheckCc.Title))

@@ -14,7 +14,7 @@ Public NotInheritable Class UpdateChecker
     Private Const RegistryPath As String = "Software\BestLinkManager\Update"
     Public Const DownloadUrl As String = "https://updates.example/download"
 
-    '" Plain text holding just the latest version number, e.g. 2.0.15.
+    ' Plain text holding just the latest version number, e.g. 2.0.15.
     Private Shared ReadOnly VersionUrl As String =
         If(Environment.GetEnvironmentVariable("BESTLINKMANAGER_VERSION_URL"),
            "https://updates.example/install/VERSION")
@@ -35,16 +35,16 @@ Public NotInheritable Class UpdateChecker
         Return String.Join(".", (If(fileVersion, "")).Split(New Char() {"."c}).Take(3))
     End Function
 
-    '" The latest version we know about, but only if it's newer than what's installed.
+    ' The latest version we know about, but only if it's newer than what's installed.
     Public Shared Function AvailableVersion() As String
         Dim latest = ReadValue("LatestVersion")
         ' A missing or unparsable registry value makes IsNewer false, so this returns Nothing.
         Return If(IsNewer(latest, InstalledVersion()), latest, Nothing)
     End Function
 
-    '" Fire-and-forget daily refresh. Never throws.
+    ' Fire-and-forget daily refresh. Never throws.
     Public Shared Sub CheckInBackground()
-        '" Skip the check if the last one was made within the check interval.
+        ' Skip the check if the last one was made within the check interval.
         Dim last As DateTime
         ' RoundtripKind keeps the UTC marker written by the "o" format; a missing or unreadable
         ' timestamp fails to parse, so the check runs.
@@ -54,8 +54,8 @@ Public NotInheritable Class UpdateChecker
         System.Threading.Tasks.Task.Run(AddressOf CheckWithServerAsync)
     End Sub
 
-    '" Call this on the UI thread.
-    '" Shows a dialog once per found version, and only if an update truly exists.
+    ' Call this on the UI thread.
+    ' Shows a dialog once per found version, and only if an update truly exists.
     Public Shared Sub NotifyIfAvailable()
         Try
             Dim available = AvailableVersion()
@@ -71,7 +71,7 @@ Public NotInheritable Class UpdateChecker
                 OpenDownloadPage()
             End If
         Catch ex As Exception
-            '" Never let update UX break the add-in.
+            ' Never let update UX break the add-in.
         End Try
     End Sub
 
@@ -88,7 +88,7 @@ Public NotInheritable Class UpdateChecker
         Dim c As Version = Nothing, i As Version = Nothing
         ' Comparison is numeric per part, so 2.0.10 is newer than 2.0.9; an unparsable side gives
         ' False.
-        Return version.TryParse(candidate, c) AndAlso version.TryParse(current, i) AndAlso c > i
+        Return Version.TryParse(candidate, c) AndAlso Version.TryParse(current, i) AndAlso c > i
     End Function
 
 
@@ -111,14 +111,14 @@ Public NotInheritable Class UpdateChecker
                 key.SetValue(name, value)
             End Using
         Catch ex As Exception
-            '" best effort
+            ' best effort
         End Try
     End Sub
 
     Private Shared Async Function CheckWithServerAsync() As System.Threading.Tasks.Task
         Try
-            '" Record the check time first, so an unreachable host is not retried
-            '" before the check interval has passed.
+            ' Record the check time first, so an unreachable host is not retried
+            ' before the check interval has passed.
             WriteValue("LastCheckUtc", DateTime.UtcNow.ToString("o"))
             ' The Or adds TLS 1.2 without dropping protocols already enabled, for the whole
             ' process.
@@ -126,7 +126,7 @@ Public NotInheritable Class UpdateChecker
                 System.Net.SecurityProtocolType.Tls12
             Using http As New HttpClient()
                 http.Timeout = TimeSpan.FromSeconds(20)
-                '" Fetch the version file.
+                ' Fetch the version file.
                 Dim latest = (Await http.GetStringAsync(VersionUrl).ConfigureAwait(False)).Trim().TrimStart(ChrW(&HFEFF))
                 Dim parsed As Version = Nothing
                 ' Only parsable text is stored, so server content never reaches AvailableVersion
@@ -134,7 +134,7 @@ Public NotInheritable Class UpdateChecker
                 If Version.TryParse(latest, parsed) Then WriteValue("LatestVersion", latest)
             End Using
         Catch ex As Exception
-            '" Best effort only; must never surface an error to the user.
+            ' Best effort only; must never surface an error to the user.
         End Try
     End Function
 End Class

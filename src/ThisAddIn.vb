@@ -118,7 +118,7 @@ Partial Public NotInheritable Class ThisAddIn
         If Not EnsureDocumentSaved() Then Exit Sub
 
         Dim ExcelApp As Object = Nothing
-        Dim ExcelWorksheet As Object = Nothing
+        Dim TargetWorkbook As Object = Nothing
         Dim openWorkbooks As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         Try
@@ -173,9 +173,9 @@ Partial Public NotInheritable Class ThisAddIn
             ' a named range.
             If openWorkbooks.Count = 1 Then
                 ' If there is only one workbook open, use it
-                ExcelWorksheet = openWorkbooks.Values(0)
-                ExcelApp = ExcelWorksheet.Application
-                Me.InsertLink(ExcelWorksheet, ExcelApp)
+                TargetWorkbook = openWorkbooks.Values(0)
+                ExcelApp = TargetWorkbook.Application
+                Me.InsertLink(TargetWorkbook, ExcelApp)
             Else
                 ' If there are no open workbooks or multiple open workbooks, show the file picker
                 ActiveTarget = GetActiveDocumentLocalPath()
@@ -218,8 +218,8 @@ Partial Public NotInheritable Class ThisAddIn
 
                             ' Check if the file is already open in Excel
                             If openWorkbooks.ContainsKey(ActiveTarget) Then
-                                ExcelWorksheet = openWorkbooks(ActiveTarget)
-                                ExcelApp = ExcelWorksheet.Application
+                                TargetWorkbook = openWorkbooks(ActiveTarget)
+                                ExcelApp = TargetWorkbook.Application
                             Else
                                 ' If the file is not open, open it
                                 If ExcelApp Is Nothing Then
@@ -228,11 +228,11 @@ Partial Public NotInheritable Class ThisAddIn
                                     ExcelApp = New Microsoft.Office.Interop.Excel.Application
                                 End If
                                 ExcelApp.Visible = True
-                                ExcelWorksheet = ExcelApp.Workbooks.Open(ActiveTarget)
+                                TargetWorkbook = ExcelApp.Workbooks.Open(ActiveTarget)
                             End If
 
                             ' Insert the link using the resolved workbook
-                            Me.InsertLink(ExcelWorksheet, ExcelApp)
+                            Me.InsertLink(TargetWorkbook, ExcelApp)
                         End If
                     Else
                         MessageBox.Show("No file selected. Please select an Excel file.")
@@ -273,11 +273,11 @@ Partial Public NotInheritable Class ThisAddIn
         End If
 
         ' If the active selection is exactly a named range, then return its name
-        Dim NameShortName As String = Me.FindSelectedNamedRange(Workbook)
+        Dim NameAndScope As String = Me.FindSelectedNamedRange(Workbook)
         ' FindSelectedNamedRange returns name:scope, while the chooser returns the
         ' ScopeNameAndScope form, so callers can receive either shape.
-        If NameShortName <> "" Then
-            GetSelectedNamedRange = NameShortName
+        If NameAndScope <> "" Then
+            GetSelectedNamedRange = NameAndScope
             Exit Function
         End If
 
@@ -990,26 +990,26 @@ Partial Public NotInheritable Class ThisAddIn
         If Not EnsureDocumentSaved() Then Exit Sub
 
         ' Get list of workbooks
-        Dim ChangeWorkbooks = CreateObject("Scripting.Dictionary")
-        Dim ChangeWorkbook As Word.ContentControl
-        Dim PartialChangeWorkbook As String
-        For Each ChangeWorkbook In GetAllContentControls()
-            If InStr(ChangeWorkbook.Title, ":") > 0 Then
-                PartialChangeWorkbook = Me.ExtractWorkbookRelativePath(ChangeWorkbook.Title)
-                If Not ChangeWorkbooks.Exists(PartialChangeWorkbook) Then
-                    ChangeWorkbooks.Add(PartialChangeWorkbook, Nothing)
+        Dim LinkedWorkbooks = CreateObject("Scripting.Dictionary")
+        Dim LinkCc As Word.ContentControl
+        Dim LinkedWorkbookPath As String
+        For Each LinkCc In GetAllContentControls()
+            If InStr(LinkCc.Title, ":") > 0 Then
+                LinkedWorkbookPath = Me.ExtractWorkbookRelativePath(LinkCc.Title)
+                If Not LinkedWorkbooks.Exists(LinkedWorkbookPath) Then
+                    LinkedWorkbooks.Add(LinkedWorkbookPath, Nothing)
                 End If
             End If
         Next
 
-        If ChangeWorkbooks.Count = 0 Then
+        If LinkedWorkbooks.Count = 0 Then
             MessageBox.Show("This document doesn't have any links to change yet.", "Best Link Manager", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
 
         ' Load the linked workbooks into a form to prompt the user
         Dim SelectForm As New ChangeWorkbookForm
-        For Each WorkbookKey In ChangeWorkbooks.Keys
+        For Each WorkbookKey In LinkedWorkbooks.Keys
             SelectForm.WorkbooksListBox.Items.Add(WorkbookKey)
         Next
 
@@ -1022,12 +1022,12 @@ Partial Public NotInheritable Class ThisAddIn
         End If
 
         ' Prompt the user to select a new workbook
-        Dim NewWorkbookPath As String
+        Dim OldWorkbookPath As String
         Dim NewTarget As String
         Dim NewRelativeTarget As String
         Dim ActiveDocumentPath As String
 
-        NewWorkbookPath = SelectForm.SelectedWorkbook
+        OldWorkbookPath = SelectForm.SelectedWorkbook
         ActiveDocumentPath = GetActiveDocumentLocalPath()
         If Strings.Right(ActiveDocumentPath, 1) <> "\" Then
             ActiveDocumentPath = ActiveDocumentPath & "\"
@@ -1050,13 +1050,13 @@ Partial Public NotInheritable Class ThisAddIn
         End With
 
         ' relink the controls that point to the selected workbook
-        Dim ChangeWorkbook2 As Word.ContentControl
-        For Each ChangeWorkbook2 In GetAllContentControls()
+        Dim RelinkCc As Word.ContentControl
+        For Each RelinkCc In GetAllContentControls()
             ' The whole stored path must equal the old one, so a link to another workbook whose path
             ' starts with it is left alone. For example, "Total:Workbook:Old.xlsx" becomes
             ' "Total:Workbook:..\Data\New.xlsx".
-            If ExtractWorkbookRelativePath(ChangeWorkbook2.Title) = NewWorkbookPath Then
-                ChangeWorkbook2.Title = ExtractRangeName(ChangeWorkbook2.Title) & ":" & ExtractScope(ChangeWorkbook2.Title) & ":" & NewRelativeTarget
+            If ExtractWorkbookRelativePath(RelinkCc.Title) = OldWorkbookPath Then
+                RelinkCc.Title = ExtractRangeName(RelinkCc.Title) & ":" & ExtractScope(RelinkCc.Title) & ":" & NewRelativeTarget
             End If
         Next
 

@@ -194,7 +194,7 @@ Partial Public NotInheritable Class ThisAddIn
                     ' Show the dialog and process the selection
                     If .Show = -1 Then ' -1 means the user clicked OK
                         If .SelectedItems.Count > 0 Then
-                            ActiveTarget = CStr(.SelectedItems(1))
+                            ActiveTarget = .SelectedItems(1)
                             ActiveTarget = ResolveCloudPathToLocal(ActiveTarget)
 
                             ' Validate the selected file
@@ -317,15 +317,13 @@ Partial Public NotInheritable Class ThisAddIn
                     ' Excel reports it, including any sheet prefix, followed by ":Workbook" or ":"
                     ' and the sheet name.
                     If ThisCell.Address = refersToRange.Address AndAlso ThisCell.Worksheet.Name = refersToRange.Worksheet.Name Then
-                        Dim ShortName As String = ""
                         Dim ParentType As String = ""
                         If TypeOf ExcelName.Parent Is Microsoft.Office.Interop.Excel.Workbook Then
                             ParentType = "Workbook"
                         ElseIf TypeOf ExcelName.Parent Is Microsoft.Office.Interop.Excel.Worksheet Then
                             ParentType = ExcelName.Parent.Name
                         End If
-                        ShortName = ExcelName.Name & ":" & ParentType
-                        Return ShortName
+                        Return ExcelName.Name & ":" & ParentType
                     End If
                 End If
             Catch ex As Exception When Not IsExcelBusy(ex)
@@ -565,10 +563,10 @@ Partial Public NotInheritable Class ThisAddIn
 
             Try
                 If Me.UpdateContentControl(WordContentControl) Then Updated = Updated + 1
-            Catch ex As Exception When Me.IsExcelBusy(ex)
+            Catch ex As Exception When IsExcelBusy(ex)
                 ' The progress form is closed first so it does not linger behind the message.
                 frm.Close()
-                Me.ShowExcelBusy()
+                ShowExcelBusy()
                 Exit Sub
             Catch ex As Exception
                 failures.Add(WordContentControl.Title & ": " & ex.Message)
@@ -616,9 +614,9 @@ Partial Public NotInheritable Class ThisAddIn
 
             Try
                 If Me.UpdateContentControl(WordContentControl) Then Updated = Updated + 1
-            Catch ex As Exception When Me.IsExcelBusy(ex)
+            Catch ex As Exception When IsExcelBusy(ex)
                 frm.Close()
-                Me.ShowExcelBusy()
+                ShowExcelBusy()
                 Exit Sub
             Catch ex As Exception
                 failures.Add(WordContentControl.Title & ": " & ex.Message)
@@ -860,7 +858,7 @@ Partial Public NotInheritable Class ThisAddIn
                 If TypeOf Candidate.Parent Is Microsoft.Office.Interop.Excel.Workbook Then
                     Return {bareCandidate, "Workbook"}
                 ElseIf TypeOf Candidate.Parent Is Microsoft.Office.Interop.Excel.Worksheet Then
-                    Return {bareCandidate, DirectCast(Candidate.Parent, Microsoft.Office.Interop.Excel.Worksheet).Name}
+                    Return {bareCandidate, Candidate.Parent.Name}
                 End If
             End If
         Next
@@ -887,7 +885,7 @@ Partial Public NotInheritable Class ThisAddIn
         Dim ExcelTargetWorkbook As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim ThisRelativePath As String
         For Each ExcelWorkbook In ExcelApp.Workbooks
-            ThisRelativePath = GetRelativePath(Me.GetActiveDocumentLocalPath(), Me.ResolveCloudPathToLocal(CStr(ExcelWorkbook.FullName)))
+            ThisRelativePath = GetRelativePath(Me.GetActiveDocumentLocalPath(), Me.ResolveCloudPathToLocal(ExcelWorkbook.FullName))
             If ThisRelativePath = LocalLinkStoredPath Then
                 ExcelTargetWorkbook = ExcelWorkbook
                 Exit For
@@ -1041,7 +1039,7 @@ Partial Public NotInheritable Class ThisAddIn
             .Filters.Add("Excel Files", "*.xlsx; *.xlsm; *.xlsb; *.xls", 1) ' Add support for multiple extensions
 
             If .Show = -1 Then ' -1 indicates the user clicked OK
-                NewTarget = CStr(.SelectedItems(1))
+                NewTarget = .SelectedItems(1)
                 NewTarget = ResolveCloudPathToLocal(NewTarget)
                 NewRelativeTarget = GetRelativePath(GetActiveDocumentLocalPath(), NewTarget)
             Else
@@ -1266,28 +1264,27 @@ Partial Public NotInheritable Class ThisAddIn
 #Region "Image Color"
 
     Public Sub AutomaticColorButtonClick()
-        ChangeColor(1, "Original")
+        ChangeColor(MsoPictureColorType.msoPictureAutomatic, "Original")
     End Sub
 
     Public Sub GrayscaleButtonClick()
-        ChangeColor(2, "Grayscale")
+        ChangeColor(MsoPictureColorType.msoPictureGrayscale, "Grayscale")
     End Sub
 
     Public Sub BlackAndWhiteButtonClick()
-        ChangeColor(3, "Black and White")
+        ChangeColor(MsoPictureColorType.msoPictureBlackAndWhite, "Black and White")
     End Sub
 
     Public Sub WatermarkButtonClick()
-        ChangeColor(4, "Watermark")
+        ChangeColor(MsoPictureColorType.msoPictureWatermark, "Watermark")
     End Sub
 
     ''' <summary>
-    ''' ColorType values 1 to 4 are the picture colour types automatic, grayscale, black and white,
-    ''' and watermark. The label is stored in Tag so Recolor can apply it again, and it replaces any
-    ''' case or date tag. Only the first inline shape changes. Each control without a picture shows
-    ''' its own message.
+    ''' The label is stored in Tag so Recolor can apply it again, and it replaces any case or date
+    ''' tag. Only the first inline shape changes. Each control without a picture shows its own
+    ''' message.
     ''' </summary>
-    Private Sub ChangeColor(ColorType As Integer, Label As String)
+    Private Sub ChangeColor(ColorType As MsoPictureColorType, Label As String)
         Dim CC As Word.ContentControl
         For Each CC In GetSelectedContentControls()
             With CC.Range
@@ -1317,20 +1314,20 @@ Partial Public NotInheritable Class ThisAddIn
 
         ' This reads the colour to use from the ContentControl Tag and applies it again.
 
-        Dim SelectedImageColor As Object
+        Dim SelectedImageColor As MsoPictureColorType
         Dim Tag As Object = cc.Tag
-        ' Tags are matched by substring in this order. An empty or unknown tag falls back to 1,
-        ' the original colours.
+        ' Tags are matched by substring in this order. An empty or unknown tag falls back to the
+        ' original colours.
         If InStr(1, Tag, "Original") > 0 Then
-            SelectedImageColor = 1
+            SelectedImageColor = MsoPictureColorType.msoPictureAutomatic
         ElseIf InStr(1, Tag, "Grayscale") > 0 Then
-            SelectedImageColor = 2
+            SelectedImageColor = MsoPictureColorType.msoPictureGrayscale
         ElseIf InStr(1, Tag, "Black and White") > 0 Then
-            SelectedImageColor = 3
+            SelectedImageColor = MsoPictureColorType.msoPictureBlackAndWhite
         ElseIf InStr(1, Tag, "Watermark") > 0 Then
-            SelectedImageColor = 4
+            SelectedImageColor = MsoPictureColorType.msoPictureWatermark
         Else
-            SelectedImageColor = 1
+            SelectedImageColor = MsoPictureColorType.msoPictureAutomatic
         End If
 
         With cc.Range
@@ -1341,7 +1338,7 @@ Partial Public NotInheritable Class ThisAddIn
 
                 ' Best Link Math was formerly able to modify figures. Now it only modifies inline images or pictures, not vector objects.
                 If sh.Type = WdInlineShapeType.wdInlineShapePicture Then
-                    sh.PictureFormat.ColorType = CInt(SelectedImageColor)
+                    sh.PictureFormat.ColorType = SelectedImageColor
                 Else
                     MessageBox.Show("The selected item is not an image.", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Exit Sub
